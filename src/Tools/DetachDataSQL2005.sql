@@ -1,0 +1,1 @@
+IF DB_ID('sGKaraokeV21') IS NOT NULL EXEC sp_detach_db 'sGKaraokeV21'
