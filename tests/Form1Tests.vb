@@ -6,7 +6,7 @@ Public Class WindowTests
     Public Sub LoadWritesTheDefaultsOnAFirstRunAndReadsThemLater()
         Dim shown As New List(Of String)
         Dim readBoxes As Action(Of Form1) = Sub(form)
-                                                shown.AddRange({"txtDataSource", "txtTenDangNhap", "txtMatKhau"}.Select(Function(name) form.Controls(name).Text))
+                                                shown.AddRange(Boxes.Select(Function(name) form.Controls(name).Text))
                                                 form.Close()
                                             End Sub
         Show(New Form1, readBoxes)
@@ -33,7 +33,7 @@ Public Class WindowTests
                             form.Controls("txtTenDangNhap").Focus()
                             For Each hidden In {True, False}
                                 PressKeys(form, "alt+shift+v", Function() form.Controls("txtDataSource").Visible <> hidden)
-                                visible.AddRange({"txtDataSource", "txtTenDangNhap", "txtMatKhau"}.Select(Function(name) form.Controls(name).Visible))
+                                visible.AddRange(Boxes.Select(Function(name) form.Controls(name).Visible))
                             Next
                             form.Close()
                         End Sub)

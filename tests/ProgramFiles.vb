@@ -4,6 +4,7 @@
 ''' </summary>
 Public MustInherit Class ProgramFiles
     Protected Const Success As String = "RalneTix: Đã thiết lập Database thành công!"
+    Protected Shared ReadOnly Boxes As String() = {"txtDataSource", "txtTenDangNhap", "txtMatKhau"}
 
     ''' <summary>Form1 finds Setting.config from a path relative to the root folder, so each test
     ''' runs from / as the start command does.</summary>
