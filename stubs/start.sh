@@ -5,12 +5,14 @@
 #    krb5-user, with its KDC on 127.0.0.1:60088 (krb5.conf, kdc.conf), a ticket for this user in a
 #    ticket cache of its own, and the service principals that SqlClient asks a ticket for;
 #  - SQL Server: stubs/SqlServer, the SQLEXPRESS instance on 127.0.0.1, TCP port SQLSERVER_PORT
-#    (default 14330), found through the SQL Server Browser's UDP port 1434.
+#    (default 14330), found through the SQL Server Browser's UDP port 1434, with the SQL login sa
+#    whose password is SQLSERVER_SA_PASSWORD (default stand-in-sa).
 # Usage: stubs/start.sh COMMAND [ARGS...]
 set -euo pipefail
 stubs=$(cd "$(dirname "$0")" && pwd)
 run=/tmp/setupdatabase-krb5
 port=${SQLSERVER_PORT:-14330}
+export SQLSERVER_SA_PASSWORD=${SQLSERVER_SA_PASSWORD:-stand-in-sa}
 export KRB5_CONFIG=$stubs/krb5.conf KRB5_KDC_PROFILE=$stubs/kdc.conf KRB5CCNAME=FILE:$run/ccache MONO_IOMAP=all
 
 dotnet build "$stubs/SqlServer" -c Release -v q -nologo >/dev/null

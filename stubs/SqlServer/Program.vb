@@ -1,9 +1,10 @@
 ''' <summary>
 ''' Stand-in for the SQLEXPRESS instance of SQL Server, which can't be had on these machines. It
 ''' answers the SQL Server Browser's question for SQLEXPRESS on UDP 127.0.0.1:1434, and speaks as
-''' much TDS on 127.0.0.1:PORT (the first argument) as SqlClient needs to log in with Windows
-''' login and run the attach and detach statements of the Tools scripts. It refuses any other
-''' statement, and prints each login and batch with its outcome.
+''' much TDS on 127.0.0.1:PORT (the first argument) as SqlClient needs to log in, with Windows
+''' login or as the SQL login sa whose password is SQLSERVER_SA_PASSWORD, and run the attach and
+''' detach statements of the Tools scripts. It refuses any other statement, and prints each login
+''' and batch with its outcome.
 ''' </summary>
 Module Program
     ReadOnly Attached As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
@@ -100,9 +101,27 @@ Module Program
         reply.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 9, 0, 0, 0, 0, 0, 2})
     End Sub
 
-    ''' <summary>The Kerberos token stands as the Windows login; only the database is checked.</summary>
+    ''' <summary>
+    ''' The Kerberos token stands as the Windows login (flag 0x80 of byte 25). Else the user name
+    ''' and the password (each byte XOR 0xA5 with its halves swapped) must be sa's. Then the
+    ''' database is checked.
+    ''' </summary>
     Sub Login(ByVal message As Byte(), ByVal reply As BinaryWriter)
         Dim database As String = Encoding.Unicode.GetString(message, BitConverter.ToUInt16(message, 68), 2 * BitConverter.ToUInt16(message, 70))
+        If (message(25) And &H80) = 0 Then
+            Dim user As String = Encoding.Unicode.GetString(message, BitConverter.ToUInt16(message, 40), 2 * BitConverter.ToUInt16(message, 42))
+            Dim password(2 * BitConverter.ToUInt16(message, 46) - 1) As Byte
+            Array.Copy(message, BitConverter.ToUInt16(message, 44), password, 0, password.Length)
+            For i As Integer = 0 To password.Length - 1
+                Dim swapped As Integer = password(i) Xor &HA5
+                password(i) = CByte(((swapped << 4) Or (swapped >> 4)) And 255)
+            Next
+            Console.WriteLine("SQL login {0}", user)
+            If user <> "sa" OrElse Encoding.Unicode.GetString(password) <> Environment.GetEnvironmentVariable("SQLSERVER_SA_PASSWORD") Then
+                WriteError(reply, 18456, String.Format("Login failed for user '{0}'.", user))
+                Return
+            End If
+        End If
         If database = "" Then database = "master"
         Dim known As Boolean
         SyncLock Attached
