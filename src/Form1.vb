@@ -32,7 +32,8 @@ Public Class Form1
             Dim strDatabase As String
             strDatabase = Application.StartupPath & "\Database"
 
-            strConnection = "Data Source=" + txtDataSource.Text + ";Initial Catalog=master;User ID= " & txtTenDangNhap.Text & " ;Password=" & txtMatKhau.Text & ";Connect Timeout=300;Integrated Security=True"
+            ' Windows login while the password is empty; with a password, the login entered is used.
+            strConnection = "Data Source=" + txtDataSource.Text + ";Initial Catalog=master;User ID= " & txtTenDangNhap.Text & " ;Password=" & txtMatKhau.Text & ";Connect Timeout=300;Integrated Security=" & (txtMatKhau.Text = "")
             Dim cnConnect As New SqlConnection(strConnection)
             cnConnect.Open()
 
@@ -62,8 +63,11 @@ Public Class Form1
 
 
                 If cnConnect.State = ConnectionState.Open Then
-                    sqlCMD.ExecuteNonQuery()
-                    cnConnect.Close()
+                    Try
+                        sqlCMD.ExecuteNonQuery()
+                    Finally
+                        cnConnect.Close()
+                    End Try
                 End If
             End If
 
@@ -98,8 +102,11 @@ Public Class Form1
                         Dim sqlCMD As New SqlCommand(aSQL, cnConnect)
 
                         If (cnConnect.State = ConnectionState.Open) Then
-                            sqlCMD.ExecuteNonQuery()
-                            cnConnect.Close()
+                            Try
+                                sqlCMD.ExecuteNonQuery()
+                            Finally
+                                cnConnect.Close()
+                            End Try
 
                             Exit For
                         Else
@@ -139,7 +146,7 @@ Public Class Form1
             If strDatabaseName <> "" Then
                 ' This uses the same server and login as the attach step, but targets the attached
                 ' database with a 150-second timeout.
-                strConnection = "Data Source=" + txtDataSource.Text + ";Initial Catalog=" & strDatabaseName & ";User ID= " & txtTenDangNhap.Text & " ;Password=" & txtMatKhau.Text & ";Connect Timeout=150;Integrated Security=True"
+                strConnection = "Data Source=" + txtDataSource.Text + ";Initial Catalog=" & strDatabaseName & ";User ID= " & txtTenDangNhap.Text & " ;Password=" & txtMatKhau.Text & ";Connect Timeout=150;Integrated Security=" & (txtMatKhau.Text = "")
 
                 WriteSetting("constr", strConnection)
 

@@ -68,6 +68,26 @@ Public Class SetupTests
     End Sub
 
     <Fact>
+    Public Sub CauHinhWithAPasswordLogsInWithTheLoginAndSavesItWhereTheWindowsLoginHasNoRights()
+        PlaceDatabaseFiles()
+        Dim password As String = Environment.GetEnvironmentVariable("SQLSERVER_SA_PASSWORD")
+        Dim ticketCache As String = Environment.GetEnvironmentVariable("KRB5CCNAME")
+        Environment.SetEnvironmentVariable("KRB5CCNAME", "FILE:/nonexistent")
+        Try
+            Assert.Equal({Success}, Show(New Form1, Sub(form)
+                                                       form.Controls("txtMatKhau").Text = password
+                                                       ClickCauHinh(1)(form)
+                                                   End Sub))
+            Assert.Equal("Data Source=(local)\SQLEXPRESS;Initial Catalog=sGKaraokeV21;User ID= sa ;Password=" & password & ";Connect Timeout=150;Integrated Security=False", ReadConstr())
+            Using attached As New SqlClient.SqlConnection(ReadConstr())
+                attached.Open()
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("KRB5CCNAME", ticketCache)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CauHinhWithoutTheDatabaseFilesShowsTheServersErrorAndWritesNothing()
         Dim before As String = File.ReadAllText(Beside("Setting.config"))
         Dim boxes As List(Of String) = Show(New Form1, ClickCauHinh(1))
