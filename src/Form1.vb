@@ -48,7 +48,7 @@ Public Class Form1
                         aSQL = file.ReadLine
                         ' Each line gets a leading CRLF, so the script keeps its line breaks. The
                         ' whole file runs as one batch, so GO separators cannot be used.
-                        str = str + Chr(13) + Chr(10) + aSQL
+                        str = str + vbCrLf + aSQL
                     End While
                     file.Close()
                 Catch ex As Exception
@@ -91,7 +91,7 @@ Public Class Form1
                             While file.Peek <> -1
                                 aSQL = file.ReadLine
 
-                                str = str + Chr(13) + Chr(10) + aSQL
+                                str = str + vbCrLf + aSQL
                             End While
                             file.Close()
                         Catch ex As Exception
