@@ -40,10 +40,10 @@ Public Class Form1
             'Detach database
             If System.IO.File.Exists(Application.StartupPath & "\Tools\DetachDataSQL2005.sql") Then
 
-                Dim strBF As String
-                strBF = Application.StartupPath & "\Tools\DetachDataSQL2005.sql"
+                Dim strScriptFile As String
+                strScriptFile = Application.StartupPath & "\Tools\DetachDataSQL2005.sql"
                 Try
-                    Dim file As New StreamReader(strBF)
+                    Dim file As New StreamReader(strScriptFile)
                     While file.Peek <> -1
                         aSQL = file.ReadLine
                         ' Each line gets a leading CRLF, so the script keeps its line breaks. The
@@ -84,10 +84,10 @@ Public Class Form1
                     aSQL = ""
                     If System.IO.File.Exists(Application.StartupPath & "\Tools\AttachDataSQL2005.sql") Then
 
-                        Dim strBF As String
-                        strBF = Application.StartupPath & "\Tools\AttachDataSQL2005.sql"
+                        Dim strScriptFile As String
+                        strScriptFile = Application.StartupPath & "\Tools\AttachDataSQL2005.sql"
                         Try
-                            Dim file As New StreamReader(strBF)
+                            Dim file As New StreamReader(strScriptFile)
                             While file.Peek <> -1
                                 aSQL = file.ReadLine
 
@@ -129,10 +129,10 @@ Public Class Form1
             If Not System.IO.File.Exists(Application.StartupPath + "\Tools\xmlDatabase.xml") Then
                 dtDatabase.Columns.Add("ID")
                 dtDatabase.Columns.Add("DatabaseName")
-                Dim drNV As DataRow = dtDatabase.NewRow
-                drNV("ID") = "1"
-                drNV("DatabaseName") = "sGKaraokeV21"
-                dtDatabase.Rows.Add(drNV)
+                Dim drDatabase As DataRow = dtDatabase.NewRow
+                drDatabase("ID") = "1"
+                drDatabase("DatabaseName") = "sGKaraokeV21"
+                dtDatabase.Rows.Add(drDatabase)
                 dtDatabase.TableName = "DatabaseName"
                 strDatabaseName = "sGKaraokeV21"
                 dtDatabase.WriteXml(Application.StartupPath + "\Tools\xmlDatabase.xml", XmlWriteMode.WriteSchema)
@@ -168,19 +168,19 @@ Public Class Form1
     Public Shared Sub WriteSetting(ByVal key As String, ByVal value As String)
         Dim xmlDoc As XmlDocument = loadConfigDocument()
 
-        Dim nodes As XmlNode = xmlDoc.SelectSingleNode("//connectionStrings")
+        Dim section As XmlNode = xmlDoc.SelectSingleNode("//connectionStrings")
 
-        If nodes Is Nothing Then Throw New InvalidOperationException("appSettings section not found in config file.")
+        If section Is Nothing Then Throw New InvalidOperationException("appSettings section not found in config file.")
 
         Try
-            Dim elem As XmlElement = nodes.SelectSingleNode(String.Format("//add[@name='{0}']", key))
+            Dim elem As XmlElement = section.SelectSingleNode(String.Format("//add[@name='{0}']", key))
             If Not elem Is Nothing Then
                 elem.SetAttribute("connectionString", value)
             Else
                 elem = xmlDoc.CreateElement("add")
                 elem.SetAttribute("name", key)
                 elem.SetAttribute("connectionString", value)
-                nodes.AppendChild(elem)
+                section.AppendChild(elem)
             End If
             xmlDoc.Save(getConfigFilePath())
         Catch
@@ -189,13 +189,13 @@ Public Class Form1
     End Sub
 
     Private Shared Function loadConfigDocument() As XmlDocument
-        Dim docverSion As XmlDocument = Nothing
+        Dim xmlDoc As XmlDocument = Nothing
         Try
-            docverSion = New XmlDocument()
+            xmlDoc = New XmlDocument()
             ' External DTDs and entities are not fetched while loading.
-            docverSion.XmlResolver = Nothing
-            docverSion.Load(getConfigFilePath())
-            Return docverSion
+            xmlDoc.XmlResolver = Nothing
+            xmlDoc.Load(getConfigFilePath())
+            Return xmlDoc
         Catch nofilex As IO.FileNotFoundException
             Throw New Exception("No configuration file found.", nofilex)
         End Try
