@@ -7,7 +7,7 @@
 ''' and batch with its outcome.
 ''' </summary>
 Module Program
-    ReadOnly Attached As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
+    ReadOnly Attached As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Const Options As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
 
     Sub Main(ByVal args As String())
@@ -125,7 +125,7 @@ Module Program
         If database = "" Then database = "master"
         Dim known As Boolean
         SyncLock Attached
-            known = database.Equals("master", StringComparison.OrdinalIgnoreCase) OrElse Attached.ContainsKey(database)
+            known = database.Equals("master", StringComparison.OrdinalIgnoreCase) OrElse Attached.Contains(database)
         End SyncLock
         Console.WriteLine("login to {0}", database)
         If Not known Then
@@ -170,13 +170,12 @@ Module Program
         Dim attach As Match = Regex.Match(sql, "^CREATE\s+DATABASE\s+\[?(?<name>\w+)\]?\s+ON\s+(?<files>.*)\s+FOR\s+ATTACH\s*;?$", Options)
         If detach.Success Then
             Dim name As String = detach.Groups("name").Value
-            If detach.Groups("guard").Success AndAlso Not Attached.ContainsKey(detach.Groups("guard").Value) Then Return Nothing
+            If detach.Groups("guard").Success AndAlso Not Attached.Contains(detach.Groups("guard").Value) Then Return Nothing
             If Attached.Remove(name) Then Return Nothing
             Return Failure(15010, "The database '{0}' does not exist. Supply a valid database name. To see available databases, use sys.databases.", name)
         ElseIf attach.Success Then
             Dim name As String = attach.Groups("name").Value
-            If Attached.ContainsKey(name) Then Return Failure(1801, "Database '{0}' already exists. Choose a different database name.", name)
-            Dim files As New List(Of String)
+            If Attached.Contains(name) Then Return Failure(1801, "Database '{0}' already exists. Choose a different database name.", name)
             For Each file As Match In Regex.Matches(attach.Groups("files").Value, "FILENAME\s*=\s*N?'(?<path>[^']*)'", Options)
                 Dim path As String = file.Groups("path").Value
                 Try
@@ -184,9 +183,8 @@ Module Program
                 Catch ex As Exception
                     Return Failure(5120, "Unable to open the physical file ""{0}"". Operating system error: ""{1}"".", path, ex.Message)
                 End Try
-                files.Add(path)
             Next
-            Attached(name) = files
+            Attached.Add(name)
             Return Nothing
         End If
         Return Failure(50000, "The SQL Server stand-in does not run this statement.")
